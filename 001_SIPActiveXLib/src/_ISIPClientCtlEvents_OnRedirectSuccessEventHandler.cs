@@ -1,0 +1,7 @@
+namespace SIPActiveXLib
+{
+    /// <summary>
+    /// Handler of the control's OnRedirectSuccess event, raised by the control; nothing here raises it, so it carries no parameters.
+    /// </summary>
+    public delegate void _ISIPClientCtlEvents_OnRedirectSuccessEventHandler();
+}
