@@ -433,6 +433,8 @@ namespace SIPClientCtlStub
 
         /// <summary>
         /// Reads the call's connection on a thread of its own until it closes, which ends the call.
+        /// Once the call is over, the connection is kept a while for the peer's last messages, as
+        /// RFC 3261 recommends, and then closed.
         /// </summary>
         private void Serve(Call call)
         {
@@ -442,9 +444,9 @@ namespace SIPClientCtlStub
                 {
                     StreamReader reader = new StreamReader(call.Tcp.GetStream(), Encoding.UTF8);
                     Message message;
-                    while ((message = Read(reader)) != null && Handle(call, message))
-                    {
-                    }
+                    while ((message = Read(reader)) != null)
+                        if (!Handle(call, message))
+                            call.Tcp.ReceiveTimeout = 10000;
                 }
                 catch (Exception)
                 {
@@ -455,7 +457,7 @@ namespace SIPClientCtlStub
         }
 
         /// <summary>
-        /// Handles one message of the call. False closes the connection.
+        /// Handles one message of the call. False when the connection has no more use.
         /// </summary>
         private bool Handle(Call call, Message message)
         {

@@ -78,8 +78,7 @@ Public Class SipAxControlTests
         AddHandler sipB.IsConnectChange, Sub() intChangesB += 1
 
         PlaceCall(sipA, sipB, intPortB)
-        Assert.Equal(1, intChangesA)
-        Assert.Equal(1, intChangesB)
+        WaitFor(Function() intChangesA = 1 AndAlso intChangesB = 1)
 
         Assert.True(sipA.sbDisconnect())
         WaitFor(Function() Not sipA.ptyIsConnect AndAlso Not sipB.ptyIsConnect)
@@ -114,9 +113,7 @@ Public Class SipAxControlTests
         Assert.True(sipA.ptyIsInitialized)
 
         sipB.sbDisconnect()
-        WaitFor(Function() Not sipA.ptyIsInitialized)
-        WaitFor(Function() Not sipA.ptyIsShutDownReq)
-        Assert.False(sipA.ptyIsConnect)
+        WaitFor(Function() Not sipA.ptyIsInitialized AndAlso Not sipA.ptyIsShutDownReq AndAlso Not sipA.ptyIsConnect)
 
         WaitFor(Function() Not sipB.ptyIsConnect)
         sipB.sbVoipSipStop()
