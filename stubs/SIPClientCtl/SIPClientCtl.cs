@@ -71,25 +71,19 @@ namespace SIPClientCtlStub
 
             public string Get(string name)
             {
-                return All(name).FirstOrDefault() ?? "";
-            }
-
-            public IEnumerable<string> All(string name)
-            {
-                return Headers.Where(h => Name(h) == name).Select(h => h.Substring(h.IndexOf(':') + 1).Trim());
+                string header = Headers.FirstOrDefault(h => Name(h) == name);
+                return header == null ? "" : header.Substring(header.IndexOf(':') + 1).Trim();
             }
         }
 
         public SIPClientCtl()
         {
             MaxPhoneLines = 1;
-            Thread thread = new Thread(() =>
+            StartThread(() =>
             {
                 foreach (Action action in raised.GetConsumingEnumerable())
                     action();
             });
-            thread.IsBackground = true;
-            thread.Start();
         }
 
         public int MaxPhoneLines { get; set; }
@@ -516,7 +510,7 @@ namespace SIPClientCtlStub
                         End(call);
                         return false;
                     }
-                    if (message.All("Contact").Any())
+                    if (message.Get("Contact") != "")
                         call.Target = Uri(message.Get("Contact"));
                     Send(call, Request(call, "ACK", call.Target, "z9hG4bK" + NewTag(), 1, call.Remote, ""));
                     if (call.State == "calling")

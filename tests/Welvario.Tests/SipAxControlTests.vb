@@ -21,7 +21,8 @@ Public Class SipAxControlTests
         Return sip.Controls.OfType(Of AxSIPClientCtl)().Single()
     End Function
 
-    Private Function Started(ByVal intPort As Integer) As SipAxControl
+    Private Function Started() As SipAxControl
+        Dim intPort As Integer = FreePort()
         Dim sip As New SipAxControl()
         Dim ctl As AxSIPClientCtl = Ax(sip)
         ctl.MaxPhoneLines = 1
@@ -46,8 +47,8 @@ Public Class SipAxControlTests
     ''' <summary>
     ''' A calls B, B answers by itself, and both report the call up.
     ''' </summary>
-    Private Sub PlaceCall(ByVal sipA As SipAxControl, ByVal sipB As SipAxControl, ByVal intPortB As Integer)
-        Assert.True(sipA.sbConnect("sip:radio@127.0.0.1:" & intPortB))
+    Private Sub PlaceCall(ByVal sipA As SipAxControl, ByVal sipB As SipAxControl)
+        Assert.True(sipA.sbConnect("sip:radio@127.0.0.1:" & Ax(sipB).TCPPort))
         WaitFor(Function() sipA.ptyIsConnect AndAlso sipB.ptyIsConnect)
     End Sub
 
@@ -69,15 +70,14 @@ Public Class SipAxControlTests
 
     <Fact>
     Public Sub CallAndHangUp()
-        Dim intPortB As Integer = FreePort()
-        Dim sipA As SipAxControl = Started(FreePort())
-        Dim sipB As SipAxControl = Started(intPortB)
+        Dim sipA As SipAxControl = Started()
+        Dim sipB As SipAxControl = Started()
         Dim intChangesA As Integer = 0
         Dim intChangesB As Integer = 0
         AddHandler sipA.IsConnectChange, Sub() intChangesA += 1
         AddHandler sipB.IsConnectChange, Sub() intChangesB += 1
 
-        PlaceCall(sipA, sipB, intPortB)
+        PlaceCall(sipA, sipB)
         WaitFor(Function() intChangesA = 1 AndAlso intChangesB = 1)
 
         Assert.True(sipA.sbDisconnect())
@@ -86,15 +86,14 @@ Public Class SipAxControlTests
 
     <Fact>
     Public Sub SecondCallerIsRefusedDuringACall()
-        Dim intPortB As Integer = FreePort()
-        Dim sipA As SipAxControl = Started(FreePort())
-        Dim sipB As SipAxControl = Started(intPortB)
-        Dim sipC As SipAxControl = Started(FreePort())
+        Dim sipA As SipAxControl = Started()
+        Dim sipB As SipAxControl = Started()
+        Dim sipC As SipAxControl = Started()
         Dim blnDisconnectC As Boolean = False
         AddHandler sipC.OnDisconnect, Sub() blnDisconnectC = True
-        PlaceCall(sipA, sipB, intPortB)
+        PlaceCall(sipA, sipB)
 
-        Assert.True(sipC.sbConnect("sip:radio@127.0.0.1:" & intPortB))
+        Assert.True(sipC.sbConnect("sip:radio@127.0.0.1:" & Ax(sipB).TCPPort))
 
         WaitFor(Function() blnDisconnectC)
         Assert.False(sipC.ptyIsConnect)
@@ -103,10 +102,9 @@ Public Class SipAxControlTests
 
     <Fact>
     Public Sub StopWaitsForTheCallToEnd()
-        Dim intPortB As Integer = FreePort()
-        Dim sipA As SipAxControl = Started(FreePort())
-        Dim sipB As SipAxControl = Started(intPortB)
-        PlaceCall(sipA, sipB, intPortB)
+        Dim sipA As SipAxControl = Started()
+        Dim sipB As SipAxControl = Started()
+        PlaceCall(sipA, sipB)
 
         sipA.sbVoipSipStop()
         Assert.True(sipA.ptyIsShutDownReq)
@@ -123,7 +121,7 @@ Public Class SipAxControlTests
 
     <Fact>
     Public Sub ConnectFailsWithoutAddressOrListener()
-        Dim sip As SipAxControl = Started(FreePort())
+        Dim sip As SipAxControl = Started()
 
         Assert.False(sip.sbConnect(Nothing))
         Assert.False(sip.sbConnect("sip:radio@127.0.0.1:" & FreePort()))
@@ -144,7 +142,7 @@ Public Class SipAxControlTests
         Assert.Equal({"Not initialized"}, sipIdle.fnGetOutSoundDeviceList())
         Assert.Equal({"Not initialized"}, sipIdle.fnGetInSoundDeviceList())
 
-        Dim sip As SipAxControl = Started(FreePort())
+        Dim sip As SipAxControl = Started()
         Dim strOut As String() = sip.fnGetOutSoundDeviceList()
         Dim strIn As String() = sip.fnGetInSoundDeviceList()
         Assert.Equal(2, strOut.Length)
@@ -197,7 +195,7 @@ Public Class SipAxControlTests
         m_lstStarted.Add(sipIdle)
         Assert.Equal("Not initialized", sipIdle.fnSetCodec("PCMA"))
 
-        Dim sip As SipAxControl = Started(FreePort())
+        Dim sip As SipAxControl = Started()
         Dim strCodecs As String() = sip.fnGetCodec()
         Assert.Equal({"PCMU", "PCMA", "GSM", "G722"}, strCodecs)
 
