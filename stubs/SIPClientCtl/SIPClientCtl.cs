@@ -57,7 +57,6 @@ namespace SIPClientCtlStub
         {
             public string First;
             public List<string> Headers = new List<string>();
-            public string Body = "";
 
             public int Status
             {
@@ -153,7 +152,7 @@ namespace SIPClientCtlStub
                 foreach (Call call in calls)
                 {
                     if (call.State == "connected" || call.State == "answered")
-                        SendRequest(call, "BYE");
+                        SendBye(call);
                     Close(call);
                 }
             }
@@ -260,7 +259,7 @@ namespace SIPClientCtlStub
                     Local = "<sip:" + UserID + "@" + localAddress + ">;tag=" + NewTag(), Remote = "<" + SipUri + ">"
                 };
                 calls.Add(call);
-                SendRequest(call, "INVITE");
+                Send(call, Request(call, "INVITE", SipUri, call.Branch, call.CSeq, call.Remote, Sdp()));
                 Serve(call);
             }
         }
@@ -300,7 +299,7 @@ namespace SIPClientCtlStub
                 if (call.State == "ringing")
                     Respond(call, call.Invite, "603 Decline", "");
                 else if (call.State != "cancelling")
-                    SendRequest(call, "BYE");
+                    SendBye(call);
                 End(call);
             }
         }
@@ -520,7 +519,7 @@ namespace SIPClientCtlStub
                     }
                     else if (call.State == "cancelling")
                     {
-                        SendRequest(call, "BYE");
+                        SendBye(call);
                         End(call);
                     }
                 }
@@ -550,7 +549,6 @@ namespace SIPClientCtlStub
             for (int read = 0, n; read < length; read += n)
                 if ((n = reader.Read(body, read, length - read)) <= 0)
                     return null;
-            message.Body = new string(body);
             return message;
         }
 
@@ -594,14 +592,11 @@ namespace SIPClientCtlStub
         }
 
         /// <summary>
-        /// Sends an INVITE or a BYE of the call's dialog, each with the next CSeq.
+        /// Sends the BYE of the call's dialog, with the next CSeq.
         /// </summary>
-        private void SendRequest(Call call, string method)
+        private void SendBye(Call call)
         {
-            bool invite = method == "INVITE";
-            Send(call, Request(call, method, invite ? call.RequestUri : call.Target,
-                invite ? call.Branch : "z9hG4bK" + NewTag(), invite ? call.CSeq : ++call.CSeq, call.Remote,
-                invite ? Sdp() : ""));
+            Send(call, Request(call, "BYE", call.Target, "z9hG4bK" + NewTag(), ++call.CSeq, call.Remote, ""));
         }
 
         private string Request(Call call, string method, string uri, string branch, int cseq, string to, string sdp)
