@@ -8,7 +8,7 @@ namespace AxSIPActiveXLib
     /// <summary>
     /// Windows Forms wrapper of the SIP control. It creates the control from its registered type
     /// name, forwards every member of ISIPClientCtl to it, and raises the control's call events
-    /// as its own, with itself as sender.
+    /// as its own, with itself as sender, on its own thread once it has a window.
     /// </summary>
     public class AxSIPClientCtl : Control, ISupportInitialize
     {
@@ -30,21 +30,34 @@ namespace AxSIPActiveXLib
             ocx = (ISIPClientCtl)Activator.CreateInstance(Type.GetType(ControlTypeName, true));
             eventProvider = new _ISIPClientCtlEvents_EventProvider(ocx);
             _ISIPClientCtlEvents_Event events = eventProvider;
-            events.OnAlerting += (Line, RemoteUri) =>
+            events.OnAlerting += (Line, RemoteUri) => Raise(() =>
             {
                 if (OnAlerting != null)
                     OnAlerting(this, new _ISIPClientCtlEvents_OnAlertingEvent(Line, RemoteUri));
-            };
-            events.OnConnected += Line =>
+            });
+            events.OnConnected += Line => Raise(() =>
             {
                 if (OnConnected != null)
                     OnConnected(this, new _ISIPClientCtlEvents_OnConnectedEvent(Line));
-            };
-            events.OnTerminatedLine += Line =>
+            });
+            events.OnTerminatedLine += Line => Raise(() =>
             {
                 if (OnTerminatedLine != null)
                     OnTerminatedLine(this, new _ISIPClientCtlEvents_OnTerminatedLineEvent(Line));
-            };
+            });
+        }
+
+        /// <summary>
+        /// Raises an event of the control on the thread that owns this window, as the native
+        /// control does, so that its handlers and the calls made on that thread take turns.
+        /// Without a window there is no such thread, and the event is raised where it arrives.
+        /// </summary>
+        private void Raise(MethodInvoker raise)
+        {
+            if (IsHandleCreated)
+                BeginInvoke(raise);
+            else
+                raise();
         }
 
         /// <summary>

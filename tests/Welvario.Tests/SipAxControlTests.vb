@@ -39,13 +39,15 @@ Public Class SipAxControlTests
     Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While Not condition() AndAlso watch.ElapsedMilliseconds < 10000
+            Application.DoEvents()
             Threading.Thread.Sleep(20)
         End While
         Assert.True(condition())
     End Sub
 
     ''' <summary>
-    ''' A calls B, B answers by itself, and both report the call up.
+    ''' A calls B, B answers by itself, and both report the call up. WaitFor runs this thread's
+    ''' messages, so a control in a shown window gets its events here.
     ''' </summary>
     Private Sub PlaceCall(ByVal sipA As SipAxControl, ByVal sipB As SipAxControl)
         Assert.True(sipA.sbConnect("sip:radio@127.0.0.1:" & Ax(sipB).TCPPort))
@@ -74,14 +76,26 @@ Public Class SipAxControlTests
         Dim sipB As SipAxControl = Started()
         Dim intChangesA As Integer = 0
         Dim intChangesB As Integer = 0
-        AddHandler sipA.IsConnectChange, Sub() intChangesA += 1
+        Dim lstThreadsA As New List(Of Integer)
+        AddHandler sipA.IsConnectChange, Sub()
+                                             intChangesA += 1
+                                             lstThreadsA.Add(Threading.Thread.CurrentThread.ManagedThreadId)
+                                         End Sub
         AddHandler sipB.IsConnectChange, Sub() intChangesB += 1
+        Using frm As New Form()
+            frm.Controls.Add(sipA)
+            frm.Show()
 
-        PlaceCall(sipA, sipB)
-        WaitFor(Function() intChangesA = 1 AndAlso intChangesB = 1)
+            PlaceCall(sipA, sipB)
+            WaitFor(Function() intChangesA = 1 AndAlso intChangesB = 1)
 
-        Assert.True(sipA.sbDisconnect())
-        WaitFor(Function() Not sipA.ptyIsConnect AndAlso Not sipB.ptyIsConnect)
+            Assert.True(sipA.sbDisconnect())
+            WaitFor(Function() Not sipA.ptyIsConnect AndAlso Not sipB.ptyIsConnect)
+            frm.Controls.Remove(sipA)
+        End Using
+
+        ' A window's control raises its events on the window's thread, between the calls made there.
+        Assert.Equal({Threading.Thread.CurrentThread.ManagedThreadId, Threading.Thread.CurrentThread.ManagedThreadId}, lstThreadsA)
     End Sub
 
     <Fact>
