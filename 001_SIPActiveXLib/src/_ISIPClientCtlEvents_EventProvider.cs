@@ -45,7 +45,7 @@ namespace SIPActiveXLib
             // so the next add repeats the lookup.
             m_ConnectionPointContainer.FindConnectionPoint(ref tmpIID,
                 out tmpConnectionPoint);
-            m_ConnectionPoint = (IConnectionPoint)tmpConnectionPoint;
+            m_ConnectionPoint = tmpConnectionPoint;
 
             // A fresh list on every Init, since the last removal nulls the old one.
             m_aEventSinkHelpers = new ArrayList();

@@ -47,16 +47,14 @@ Public Class SipAxControl
             AxSIPClientCtl.MaxPhoneLines = 1
             '要求仕様 RadioModel 006
             Dim strSipContact As String = strIpAddress
-            Dim strIp As String = strIpAddress
-            Dim intPort As Integer = intRxPortNumber
             strSipContact = strSipContact & ":" & intRxPortNumber.ToString
             ' The user ID sent is the radio model name.
             AxSIPClientCtl.UserID = M_STR_RADIO_MODEL
             AxSIPClientCtl.RegistrationProxy = strSipContact
-            AxSIPClientCtl.TCPPort = intPort
+            AxSIPClientCtl.TCPPort = intRxPortNumber
             AxSIPClientCtl.UDPPort = -1
 
-            AxSIPClientCtl.Initialize(strIp)
+            AxSIPClientCtl.Initialize(strIpAddress)
             ' The result is IsInitialized after Initialize. An exception anywhere in this block,
             ' including SelectAllVoiceCodecs, returns False.
             blnReturn = AxSIPClientCtl.IsInitialized
@@ -198,7 +196,7 @@ Public Class SipAxControl
     End Function
 
     ''' <summary>
-    ''' Siupでサポートしているサウンドデバイスリストを返す
+    ''' Sipでサポートしているサウンドデバイスリストを返す
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
@@ -227,7 +225,7 @@ Public Class SipAxControl
             Dim strValue As String = fnGetOutSoundDeviceList.FirstOrDefault(Function(strText As String) strText = value)
             If IsNothing(strValue) Then
                 If fnGetOutSoundDeviceList.Length > 1 Then
-                    AxSIPClientCtl.OutputDeviceName = fnGetOutSoundDeviceList(1).ToString
+                    AxSIPClientCtl.OutputDeviceName = fnGetOutSoundDeviceList(1)
                 End If
             Else
                 AxSIPClientCtl.OutputDeviceName = value
@@ -235,16 +233,16 @@ Public Class SipAxControl
         End Set
     End Property
     ''' <summary>
-    ''' Siupでサポートしているサウンドデバイスリストを返す
+    ''' Sipでサポートしているサウンドデバイスリストを返す
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function fnGetInSoundDeviceList() As String()
-        Dim intOutDeviceNumber As Integer = AxSIPClientCtl.InDevNum
+        Dim intInDeviceNumber As Integer = AxSIPClientCtl.InDevNum
         Dim lst As New List(Of String)
 
-        If 0 < intOutDeviceNumber Then
-            For intCount As Integer = 0 To intOutDeviceNumber - 1
+        If 0 < intInDeviceNumber Then
+            For intCount As Integer = 0 To intInDeviceNumber - 1
                 lst.Add(AxSIPClientCtl.GetInDevName(intCount))
             Next
         Else
@@ -265,7 +263,7 @@ Public Class SipAxControl
             Dim strValue As String = fnGetInSoundDeviceList.FirstOrDefault(Function(strText As String) strText = value)
             If IsNothing(strValue) Then
                 If fnGetInSoundDeviceList.Length > 1 Then
-                    AxSIPClientCtl.InputDeviceName = fnGetInSoundDeviceList(1).ToString
+                    AxSIPClientCtl.InputDeviceName = fnGetInSoundDeviceList(1)
                 End If
             Else
                 AxSIPClientCtl.InputDeviceName = value
@@ -274,7 +272,7 @@ Public Class SipAxControl
     End Property
 
     ''' <summary>
-    ''' Siupでサポートしているコーデックリストを返す
+    ''' Sipでサポートしているコーデックリストを返す
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
@@ -338,18 +336,18 @@ Public Class SipAxControl
             Return M_STR_NOT_INITIALIZED
         End If
 
-        Dim int As Integer
-        Dim Codecs As String() = fnGetCodec()
+        Dim intIndex As Integer
+        Dim strCodecs As String() = fnGetCodec()
 
-        int = Array.IndexOf(Of String)(Codecs, strCodecName)
+        intIndex = Array.IndexOf(Of String)(strCodecs, strCodecName)
         ' An unknown name falls back to codec 0. The returned name shows which codec was actually
         ' chosen.
-        If 0 > int Then
-            int = 0
+        If 0 > intIndex Then
+            intIndex = 0
         End If
-        AxSIPClientCtl.SelectVoiceCodec(int)
+        AxSIPClientCtl.SelectVoiceCodec(intIndex)
 
-        Return AxSIPClientCtl.GetVoiceCodecName(int)
+        Return AxSIPClientCtl.GetVoiceCodecName(intIndex)
     End Function
 
     ''' <summary>
@@ -481,7 +479,7 @@ Public Class SipAxControl
         Get
             Return AxSIPClientCtl.MicrophoneEnergy
         End Get
-        Set(ByVal intValue As Double)
+        Set(ByVal dblValue As Double)
 
         End Set
     End Property
@@ -495,7 +493,7 @@ Public Class SipAxControl
         Get
             Return AxSIPClientCtl.SpeakerEnergy
         End Get
-        Set(ByVal intValue As Double)
+        Set(ByVal dblValue As Double)
 
         End Set
     End Property
